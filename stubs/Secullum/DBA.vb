@@ -102,11 +102,11 @@ Namespace DBA
 
         ' Runs a given query as it is and returns at most maxRegistros rows (0: all).
         Private Function Consulta(sql As String, maxRegistros As Integer) As DataTable
-            Dim tabela As New DataTable
+            Dim resultado As New DataTable
             Using con As New MySqlConnection(conexao), adaptador As New MySqlDataAdapter(sql, con)
-                adaptador.Fill(0, maxRegistros, tabela)
+                adaptador.Fill(0, maxRegistros, resultado)
             End Using
-            Return tabela
+            Return resultado
         End Function
     End Class
 End Namespace
